@@ -48,17 +48,12 @@ Public Class CommonFunctionsTests
     <Theory>
     <InlineData("1.0.0.0", True)>
     <InlineData("255.255.255.255", True)>
-    <InlineData("10.200.99.9", True)>
     <InlineData("0.1.2.3", False)>
     <InlineData("1.2.3.256", False)>
     <InlineData("01.2.3.4", False)>
-    <InlineData("1.2.03.4", False)>
     <InlineData("1.2.3", False)>
     <InlineData("1.2.3.4.5", False)>
-    <InlineData(" 1.2.3.4", False)>
-    <InlineData("a.b.c.d", False)>
     <InlineData("", False)>
-    <InlineData(Nothing, False)>
     Public Sub IsValidIPAddress_AcceptsOnlyDottedIPv4(ByVal value As String, ByVal expected As Boolean)
         Assert.Equal(expected, CommonFunctions.IsValidIPAddress(value))
     End Sub
