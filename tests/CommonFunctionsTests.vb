@@ -7,8 +7,8 @@ Public Class CommonFunctionsTests
         Return folder
     End Function
 
-    Private Shared Function Received(ByVal data() As Byte) As ArrayList
-        Return New ArrayList(DirectCast(data, ICollection))
+    Private Shared Function Received(ByVal text As String) As ArrayList
+        Return New ArrayList(Encoding.ASCII.GetBytes(text))
     End Function
 
     Private Shared Function Message(ByVal command As String) As XmlDocument
@@ -111,10 +111,10 @@ Public Class CommonFunctionsTests
 
     <Fact>
     Public Sub HaveEof_IsTrueOnlyForABufferEndingInTheMarker()
-        Assert.True(CommonFunctions.HaveEof(Received(Encoding.ASCII.GetBytes("<a/><DASCA_EOF>"))))
-        Assert.True(CommonFunctions.HaveEof(Received(Encoding.ASCII.GetBytes("<DASCA_EOF>"))))
-        Assert.False(CommonFunctions.HaveEof(Received(Encoding.ASCII.GetBytes("<DASCA_EOF><a/>"))))
-        Assert.False(CommonFunctions.HaveEof(Received(Encoding.ASCII.GetBytes("DASCA_EOF>"))))
+        Assert.True(CommonFunctions.HaveEof(Received("<a/><DASCA_EOF>")))
+        Assert.True(CommonFunctions.HaveEof(Received("<DASCA_EOF>")))
+        Assert.False(CommonFunctions.HaveEof(Received("<DASCA_EOF><a/>")))
+        Assert.False(CommonFunctions.HaveEof(Received("DASCA_EOF>")))
         Assert.False(CommonFunctions.HaveEof(Nothing))
     End Sub
 
@@ -134,7 +134,7 @@ Public Class CommonFunctionsTests
     <InlineData("DASCA_EOF>")>
     <InlineData("<a><DASCA_EOF>")>
     Public Sub ExtractXML_WithoutTheMarkerOrValidXml_ReturnsNothing(ByVal text As String)
-        Assert.Null(CommonFunctions.ExtractXML(Received(Encoding.ASCII.GetBytes(text))))
+        Assert.Null(CommonFunctions.ExtractXML(Received(text)))
     End Sub
 
     <Fact>
