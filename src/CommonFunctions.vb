@@ -166,12 +166,14 @@ Public Class CommonFunctions
                 If tempNode.HasChildNodes Then
                     Dim childnodes As XmlNodeList = tempNode.ChildNodes
                     If childnodes.Count > 1 Then
+                        tempNode = Nothing
                         For Each tempchildnode As XmlNode In childnodes
                             If tempchildnode.LocalName = tempsubTree Then
                                 tempNode = tempchildnode
                                 Exit For
                             End If
                         Next
+                        If tempNode Is Nothing Then Return Nothing
                     Else
                         tempNode = tempNode.FirstChild
                     End If
@@ -179,7 +181,8 @@ Public Class CommonFunctions
 
                 End If
             Next
-            ' Returns the text of the last node reached, or Nothing if any step throws.
+            ' Returns the text of the last node reached, or Nothing if no child of several has the next
+            ' name or any step throws.
             Return tempNode.InnerText
         Catch ex As Exception
             Debug.WriteLine(ex.Message)

@@ -98,6 +98,7 @@ Public Class CommonFunctionsTests
         data = CommonFunctions.AddXMLValue(data, {"DASCA", "Channels", "Rate"}, "9")
         Assert.Equal("Stop", CommonFunctions.ReadXMLValue(data, {"Command"}))
         Assert.Equal("9", CommonFunctions.ReadXMLValue(data, {"Channels", "Rate"}))
+        Assert.Null(CommonFunctions.ReadXMLValue(data, {"Result"}))
         Assert.Null(CommonFunctions.ReadXMLValue(Nothing, {"Command"}))
     End Sub
 
