@@ -73,8 +73,8 @@ Public Class CommonFunctions
         Dim data As New XmlDocument
         Try
             ' A new message starts with root DASCA holding Version 1.0.
-            Dim tempList2 As String() = New String() {"DASCA", "Version"}
-            data = AddXMLValue(data, tempList2, "1.0")
+            Dim subTrees As String() = New String() {"DASCA", "Version"}
+            data = AddXMLValue(data, subTrees, "1.0")
             Return data
         Catch ex As Exception
             Debug.WriteLine(ex.Message)
@@ -89,24 +89,24 @@ Public Class CommonFunctions
             If data Is Nothing Then
                 data = New XmlDocument
             End If
-            Dim tempnode1 As XmlNode = Nothing
-            Dim tempnew As XmlNode = Nothing
+            Dim parentNode As XmlNode = Nothing
+            Dim currentNode As XmlNode = Nothing
             ' Walks the path from the document down, creating each missing element under the last
-            ' one found. tempnode1 tracks that parent.
-            For Each tempNodeName As String In subTrees
-                If tempnew Is Nothing Then
-                    tempnew = data.SelectSingleNode(tempNodeName)
+            ' one found. parentNode tracks that parent.
+            For Each nodeName As String In subTrees
+                If currentNode Is Nothing Then
+                    currentNode = data.SelectSingleNode(nodeName)
                 Else
-                    tempnode1 = tempnew
-                    tempnew = tempnew.SelectSingleNode(tempNodeName)
+                    parentNode = currentNode
+                    currentNode = currentNode.SelectSingleNode(nodeName)
                 End If
 
 
-                If tempnew Is Nothing Then
-                    If tempnode1 Is Nothing Then
-                        tempnew = AddXMLNode(data, tempnew, tempNodeName, data)
+                If currentNode Is Nothing Then
+                    If parentNode Is Nothing Then
+                        currentNode = AddXMLNode(data, currentNode, nodeName, data)
                     Else
-                        tempnew = AddXMLNode(data, tempnew, tempNodeName, tempnode1)
+                        currentNode = AddXMLNode(data, currentNode, nodeName, parentNode)
                     End If
                 End If
             Next
@@ -118,18 +118,18 @@ Public Class CommonFunctions
                 If isAppendValue Then
                     Dim appendnode As XmlNode = data.CreateNode(XmlNodeType.Element, "Channel", "")
                     appendnode.InnerXml = value
-                    tempnew.AppendChild(appendnode)
+                    currentNode.AppendChild(appendnode)
                 Else
-                    tempnew.InnerXml = value
+                    currentNode.InnerXml = value
                 End If
 
             Else
                 If isAppendValue Then
                     Dim appendnode As XmlNode = data.CreateNode(XmlNodeType.Element, "Channel", "")
                     appendnode.InnerText = value
-                    tempnew.AppendChild(appendnode)
+                    currentNode.AppendChild(appendnode)
                 Else
-                    tempnew.InnerText = value
+                    currentNode.InnerText = value
                 End If
 
             End If
@@ -158,24 +158,24 @@ Public Class CommonFunctions
 
     Public Shared Function ReadXMLValue(ByVal data As XmlDocument, ByVal subTrees() As String) As Object
         Try
-            Dim tempNode As XmlNode
+            Dim currentNode As XmlNode
             ' The path starts below the root element, so the root name is not part of subTrees. A
             ' node with a single child descends into it without comparing names.
-            tempNode = data.DocumentElement
-            For Each tempsubTree As String In subTrees
-                If tempNode.HasChildNodes Then
-                    Dim childnodes As XmlNodeList = tempNode.ChildNodes
+            currentNode = data.DocumentElement
+            For Each nodeName As String In subTrees
+                If currentNode.HasChildNodes Then
+                    Dim childnodes As XmlNodeList = currentNode.ChildNodes
                     If childnodes.Count > 1 Then
-                        tempNode = Nothing
-                        For Each tempchildnode As XmlNode In childnodes
-                            If tempchildnode.LocalName = tempsubTree Then
-                                tempNode = tempchildnode
+                        currentNode = Nothing
+                        For Each child As XmlNode In childnodes
+                            If child.LocalName = nodeName Then
+                                currentNode = child
                                 Exit For
                             End If
                         Next
-                        If tempNode Is Nothing Then Return Nothing
+                        If currentNode Is Nothing Then Return Nothing
                     Else
-                        tempNode = tempNode.FirstChild
+                        currentNode = currentNode.FirstChild
                     End If
                 Else
 
@@ -183,7 +183,7 @@ Public Class CommonFunctions
             Next
             ' Returns the text of the last node reached, or Nothing if no child of several has the next
             ' name or any step throws.
-            Return tempNode.InnerText
+            Return currentNode.InnerText
         Catch ex As Exception
             Debug.WriteLine(ex.Message)
             Debug.WriteLine(ex.StackTrace)
@@ -194,8 +194,8 @@ Public Class CommonFunctions
 
     Public Shared Function AddMessageCommand(ByVal data As XmlDocument, ByVal value As String) As XmlDocument
         Try
-            Dim tempList2 As String() = New String() {"DASCA", "Command"}
-            data = AddXMLValue(data, tempList2, value)
+            Dim subTrees As String() = New String() {"DASCA", "Command"}
+            data = AddXMLValue(data, subTrees, value)
             Return data
         Catch ex As Exception
             Debug.WriteLine(ex.Message)
@@ -206,8 +206,8 @@ Public Class CommonFunctions
 
     Public Shared Function AddMessageResult(ByVal data As XmlDocument, ByVal value As String) As XmlDocument
         Try
-            Dim tempList2 As String() = New String() {"DASCA", "Result"}
-            data = AddXMLValue(data, tempList2, value)
+            Dim subTrees As String() = New String() {"DASCA", "Result"}
+            data = AddXMLValue(data, subTrees, value)
             Return data
         Catch ex As Exception
             Debug.WriteLine(ex.Message)
@@ -217,8 +217,8 @@ Public Class CommonFunctions
     End Function
     Public Shared Function AddMessageReason(ByVal data As XmlDocument, ByVal value As String) As XmlDocument
         Try
-            Dim tempList2 As String() = New String() {"DASCA", "Reason"}
-            data = AddXMLValue(data, tempList2, value)
+            Dim subTrees As String() = New String() {"DASCA", "Reason"}
+            data = AddXMLValue(data, subTrees, value)
             Return data
         Catch ex As Exception
             Debug.WriteLine(ex.Message)
@@ -231,8 +231,8 @@ Public Class CommonFunctions
         Try
             ' This writes the same Reason element as AddMessageReason, so a later call replaces
             ' the earlier text.
-            Dim tempList2 As String() = New String() {"DASCA", "Reason"}
-            data = AddXMLValue(data, tempList2, value)
+            Dim subTrees As String() = New String() {"DASCA", "Reason"}
+            data = AddXMLValue(data, subTrees, value)
             Return data
         Catch ex As Exception
             Debug.WriteLine(ex.Message)
