@@ -13,17 +13,14 @@ Public Class CommonFunctions
                               Optional ByVal isWebFolder As Boolean = False)
         Try
             Dim w As System.IO.StreamWriter
-            Dim logLine As String
-            logLine = ""
             ' Now is formatted with the current culture.
-            logLine += Now & " " & data
+            Dim logLine As String = Now & " " & data
             Dim currentLogFolder As String
             currentLogFolder = ""
             If currentFolder.Length = 0 Then
             Else
                 currentLogFolder = currentFolder
             End If
-
 
             ' If the folder does not exist, the log goes to debug.txt in the working directory.
             If System.IO.Directory.Exists(currentFolder) Then
@@ -45,8 +42,6 @@ Public Class CommonFunctions
             w.WriteLine()
             w.Close()
         Catch ex As Exception
-        Finally
-
         End Try
     End Sub
 
@@ -177,8 +172,6 @@ Public Class CommonFunctions
                     Else
                         currentNode = currentNode.FirstChild
                     End If
-                Else
-
                 End If
             Next
             ' Returns the text of the last node reached, or Nothing if no child of several has the next
@@ -248,8 +241,7 @@ Public Class CommonFunctions
                 ' holds because it is ASCII: with 50 bytes received, bytes 39 to 49 must spell the
                 ' 11-character marker.
                 If data.Count >= CommonFunctions.eofString.Length Then
-                    Dim eofBytes((CommonFunctions.eofString.Length - 1)) As Byte
-                    eofBytes = data.GetRange(data.Count - CommonFunctions.eofString.Length, CommonFunctions.eofString.Length).ToArray(GetType(Byte))
+                    Dim eofBytes() As Byte = data.GetRange(data.Count - CommonFunctions.eofString.Length, CommonFunctions.eofString.Length).ToArray(GetType(Byte))
                     Dim strEof As String = System.Text.Encoding.ASCII.GetString(eofBytes)
                     If strEof = CommonFunctions.eofString Then
                         Return True
@@ -270,15 +262,13 @@ Public Class CommonFunctions
         Try
             If Not (data Is Nothing) Then
                 If data.Count >= CommonFunctions.eofString.Length Then
-                    Dim eofBytes((CommonFunctions.eofString.Length - 1)) As Byte
-                    eofBytes = data.GetRange(data.Count - CommonFunctions.eofString.Length, CommonFunctions.eofString.Length).ToArray(GetType(Byte))
+                    Dim eofBytes() As Byte = data.GetRange(data.Count - CommonFunctions.eofString.Length, CommonFunctions.eofString.Length).ToArray(GetType(Byte))
                     Dim strEof As String = System.Text.Encoding.ASCII.GetString(eofBytes)
                     If strEof = CommonFunctions.eofString Then
                         ' Everything before the marker is parsed as one document. Missing data, a
                         ' missing marker or unparsable XML all give Nothing.
                         Dim xml As Byte() = data.GetRange(0, data.Count - CommonFunctions.eofString.Length).ToArray(GetType(Byte))
-                        Dim tempXML As XmlDocument = CommonFunctions.DeserializeBytesToXML(xml, xml.Length)
-                        Return tempXML
+                        Return CommonFunctions.DeserializeBytesToXML(xml, xml.Length)
                     Else
                         Return Nothing
                     End If
